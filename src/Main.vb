@@ -42,6 +42,7 @@ Friend ReadOnly Language As New Language(AppDomain.CurrentDomain.BaseDirectory &
                     ' is accepted.
                     Select Case Mid(sCmd, 3, 1)
                         Case "s"
+                            MTMSConnection.MTMSUpdateServer = Trim(Mid(sCmd, 4))
                         Case "f"
                             ' Everything after the third character is the path, trimmed: "-Uf
                             ' C:\Upd" gives "C:\Upd".
