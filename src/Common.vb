@@ -6,9 +6,9 @@ Friend Module Common
     ''' </summary>
     Friend Function LoadEngine(ByVal sLibrary As String, ByVal sClass As String) As MTMSInterface.IMTMSEngine
         Try
-            ' A name without a backslash is taken relative to the base directory: "Eng.dll"
-            ' becomes the base directory plus "Eng.dll".
-            If (InStr(sLibrary, "\") <= 0) Then
+            ' A name without a directory separator is taken relative to the base directory:
+            ' "Eng.dll" becomes the base directory plus "Eng.dll".
+            If (InStr(sLibrary, IO.Path.DirectorySeparatorChar) <= 0) Then
                 sLibrary = AppDomain.CurrentDomain.BaseDirectory & sLibrary
             End If
 
@@ -53,7 +53,7 @@ Friend Module Common
             oXmlDoc = New XmlDocument
             ' No resolver, so external DTDs and entities are not fetched.
             oXmlDoc.XmlResolver = Nothing
-            If (InStr(sSettingXML, "\") <= 0) Then
+            If (InStr(sSettingXML, IO.Path.DirectorySeparatorChar) <= 0) Then
                 sSettingXML = AppDomain.CurrentDomain.BaseDirectory & sSettingXML
             End If
 
@@ -94,9 +94,9 @@ Friend Module Common
             Dim sLibrary As String
             Dim sVersion As String
 
-            ' Dir searches the current directory. LoadEngine then resolves the bare file name
-            ' against the base directory.
-            Dim sRet As String = Dir("MTMSServerEng*.dll")
+            ' Dir searches the base directory and returns bare file names, which LoadEngine
+            ' resolves against the base directory.
+            Dim sRet As String = Dir(AppDomain.CurrentDomain.BaseDirectory & "MTMSServerEng*.dll")
             sLibrary = sRet
             sVersion = ""
 
@@ -114,8 +114,8 @@ Friend Module Common
                 End If
                 sFileVersion = Replace(sFileVersion, "_", ".")
 
-                ' Versions are compared as text, so "9.1" ranks above "10.0".
-                If sVersion = "" OrElse sVersion < sFileVersion Then
+                ' Versions are compared as numbers, so "10" ranks above "9.1".
+                If sVersion = "" OrElse New Version(sVersion & ".0") < New Version(sFileVersion & ".0") Then
                     sVersion = sFileVersion
                     sLibrary = sRet
                 End If
