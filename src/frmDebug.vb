@@ -49,6 +49,7 @@ Partial Public Class frmDebug
                 cmdStart.Enabled = True
             End If
         Catch
+            oServer = Nothing
             cmdStart.Enabled = True
         End Try
     End Sub

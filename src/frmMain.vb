@@ -104,7 +104,9 @@ Partial Public Class frmMain
                 NotifyIcon.Icon = oStopIcon
             End If
         Catch
+            oServer = Nothing
             mMenuItems(0).Enabled = True
+            NotifyIcon.Icon = oStopIcon
         End Try
     End Sub
 

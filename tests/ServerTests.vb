@@ -125,17 +125,25 @@ Public Class ServerTests
     End Sub
 
     <Test>
-    Public Sub TakenPortLeavesTheServerStopped()
+    Public Sub TakenPortOrMissingSettingsLeavesTheServerStopped()
         Dim oTaken As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, iPort)
         oTaken.Start()
         Try
             Using oForm As New frmMain
+                Dim oStopIcon As Drawing.Icon = oForm.NotifyIcon.Icon
                 oForm.StartServer(Nothing, Nothing)
                 Assert.IsTrue(oForm.NotifyIcon.ContextMenu.MenuItems(0).Enabled)
                 Assert.IsFalse(oForm.NotifyIcon.ContextMenu.MenuItems(1).Enabled)
+
+                ' Without Settings.xml the engine of the newest library throws in Settings.
+                IO.File.Move(sBase & "Settings.xml", sFolder & "Settings.xml")
+                oForm.StartServer(Nothing, Nothing)
+                Assert.IsTrue(oForm.NotifyIcon.ContextMenu.MenuItems(0).Enabled)
+                Assert.AreSame(oStopIcon, oForm.NotifyIcon.Icon)
                 oForm.NotifyIcon.Visible = False
             End Using
         Finally
+            If IO.File.Exists(sFolder & "Settings.xml") Then IO.File.Move(sFolder & "Settings.xml", sBase & "Settings.xml")
             oTaken.Stop()
         End Try
     End Sub
@@ -144,6 +152,16 @@ Public Class ServerTests
     Public Sub StatisticsWindowShowsAndRefreshesTheStatisticsUntilClosed()
         Dim oForm As New frmDebug
         oForm.Show()
+        ' A start that throws leaves no engine to show statistics of.
+        IO.File.Move(sBase & "Settings.xml", sFolder & "Settings.xml")
+        Try
+            oForm.cmdStart.PerformClick()
+            oForm.cmdStats.PerformClick()
+            Assert.AreEqual("", oForm.txtLog.Text)
+        Finally
+            IO.File.Move(sFolder & "Settings.xml", sBase & "Settings.xml")
+        End Try
+
         oForm.cmdStart.PerformClick()
         oForm.cmdStats.PerformClick()
         StringAssert.Contains("Port: " & iPort, oForm.txtLog.Text)
