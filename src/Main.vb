@@ -95,7 +95,6 @@ Friend ReadOnly Language As New Language(AppDomain.CurrentDomain.BaseDirectory &
             aryAssemblies = oAssembly.GetReferencedAssemblies()
 
             If (aryAssemblies Is Nothing) Then Exit Sub
-            Dim bParent As Boolean = True
             For Each oEnum As System.Reflection.AssemblyName In aryAssemblies
                 ' Only references carrying one of these two public key tokens are fetched. All
                 ' other references are left to normal resolution.
