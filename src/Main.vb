@@ -18,7 +18,7 @@ Friend ReadOnly Language As New Language(AppDomain.CurrentDomain.BaseDirectory &
     Public Sub Main(ByVal CmdArgs() As String)
         ' Attached before anything else loads, so every assembly loaded after this point,
         ' including the engine, has its references checked.
-        AddHandler AppDomain.CurrentDomain.AssemblyLoad, AddressOf oDomainEventSink_AssemblyLoad
+        AddHandler AppDomain.CurrentDomain.AssemblyLoad, AddressOf CurrentDomain_AssemblyLoad
 
         Dim bDebug As Boolean = False
         Dim bStart As Boolean = False
@@ -86,7 +86,7 @@ Friend ReadOnly Language As New Language(AppDomain.CurrentDomain.BaseDirectory &
     ''' Errors are swallowed so that a failed check never interrupts the assembly load that raised
     ''' the event.
     ''' </summary>
-    Private Sub oDomainEventSink_AssemblyLoad(ByVal sender As Object, ByVal args As System.AssemblyLoadEventArgs)
+    Private Sub CurrentDomain_AssemblyLoad(ByVal sender As Object, ByVal args As System.AssemblyLoadEventArgs)
         Try
             Dim oAssembly As System.Reflection.Assembly
             Dim aryAssemblies() As System.Reflection.AssemblyName
@@ -95,12 +95,12 @@ Friend ReadOnly Language As New Language(AppDomain.CurrentDomain.BaseDirectory &
             aryAssemblies = oAssembly.GetReferencedAssemblies()
 
             If (aryAssemblies Is Nothing) Then Exit Sub
-            For Each oEnum As System.Reflection.AssemblyName In aryAssemblies
+            For Each oReference As System.Reflection.AssemblyName In aryAssemblies
                 ' Only references carrying one of these two public key tokens are fetched. All
                 ' other references are left to normal resolution.
-                If (InStr(oEnum.FullName, "PublicKeyToken=f9ed5938e556e91c") > 0) OrElse (InStr(oEnum.FullName, "PublicKeyToken=50b3ee64d6eed2dc") > 0) Then
-                    If (Not System.IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & oEnum.Name & ".dll")) Then
-                        MTMSConnection.LoadMissingDLL(oEnum.FullName)
+                If (InStr(oReference.FullName, "PublicKeyToken=f9ed5938e556e91c") > 0) OrElse (InStr(oReference.FullName, "PublicKeyToken=50b3ee64d6eed2dc") > 0) Then
+                    If (Not System.IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & oReference.Name & ".dll")) Then
+                        MTMSConnection.LoadMissingDLL(oReference.FullName)
                     End If
                 End If
 
