@@ -31,11 +31,9 @@ Friend Module Common
                 Or Reflection.BindingFlags.Public _
                 Or Reflection.BindingFlags.NonPublic
 
-            Dim oReturn As MTMSInterface.IMTMSEngine
             ' An empty member name with CreateInstance calls the parameterless constructor. If the
             ' type does not implement IMTMSEngine, CType throws, and the Catch returns Nothing.
-            oReturn = CType(oClass.InvokeMember("", oBndFlags Or Reflection.BindingFlags.CreateInstance, Nothing, Nothing, Nothing), MTMSInterface.IMTMSEngine)
-            Return oReturn
+            Return CType(oClass.InvokeMember("", oBndFlags Or Reflection.BindingFlags.CreateInstance, Nothing, Nothing, Nothing), MTMSInterface.IMTMSEngine)
         Catch
             Return Nothing
         End Try
