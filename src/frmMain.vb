@@ -49,11 +49,8 @@ Partial Public Class frmMain
 
         mMenuItems(3) = New MenuItem(Main.Language.Translate("frmMain.NotifyIcon.MenuItem.Exit.Text", "Exit"), AddressOf ExitServer)
 
-        ' Initialize contextMenu1
-        Dim oContextMenu As New ContextMenu(mMenuItems)
-
-        ' Assign contextMenu1 to NotifyIcon.
-        NotifyIcon.ContextMenu = oContextMenu
+        ' Assign the menu to NotifyIcon.
+        NotifyIcon.ContextMenu = New ContextMenu(mMenuItems)
     End Sub
 
 
